@@ -225,7 +225,7 @@ Public Class frmMain
         ' Hashes from MD5 lines are compared with this text.
         Dim iFrom As Integer = p_Bytes.GetLowerBound(0)
         For i As Integer = iFrom To p_Bytes.GetUpperBound(0)
-            xStr &= Hex(p_Bytes(i))
+            xStr &= p_Bytes(i).ToString("X2")
         Next
 
         Return xStr.ToUpperInvariant()
@@ -302,10 +302,10 @@ Public Class frmMain
                                 If iRegionLevel = 0 Then
                                     ' "MD5 name hash" needs exactly two words after the keyword.
                                     ' The hash is uppercased to match ByteArrayToHexString. A
-                                    ' repeated name makes Dictionary.Add throw.
+                                    ' repeated name is a malformed line.
                                     If sFileContents.Length >= 7 Then
                                         asArgsInGroup = sFileContents.Substring(iSepChr + 1).Split(asSeparatorsWord, StringSplitOptions.RemoveEmptyEntries)
-                                        If asArgsInGroup.Length = 2 Then
+                                        If asArgsInGroup.Length = 2 AndAlso Not asHashDestinationsComb.ContainsKey(asArgsInGroup(0)) Then
                                             asHashDestinationsComb.Add(asArgsInGroup(0), asArgsInGroup(1).ToUpperInvariant())
                                             Continue For
                                         End If
@@ -599,7 +599,7 @@ Public Class frmMain
 
     ''' <summary>
     ''' Same as GetStringBySeparators but moving backward, building the token in reading order. The
-    ''' index ends at -1 when it reached the start.
+    ''' index ends at -1 when it reached the start; called there, it returns an empty token.
     ''' </summary>
     Private Function GetStringBySeparatorsBackward(ByRef strArg As String, ByRef iSeparatorChar As Integer, ByRef strFirstSeparator As String, ByRef strSecondSeparator As String, ByVal isStopEarly As Boolean) As String
         'Declare essential variables
@@ -607,7 +607,7 @@ Public Class frmMain
         Dim sChar As String
 
         'Search for Token
-        Do
+        Do While iSeparatorChar >= 0
             'Read the character
             sChar = strArg.Substring(iSeparatorChar, 1)
 
@@ -625,7 +625,7 @@ Public Class frmMain
             'Move the search to previous character
             iSeparatorChar -= 1
 
-        Loop While iSeparatorChar >= 0
+        Loop
 
         Return sValue
     End Function
@@ -985,7 +985,8 @@ Public Class frmMain
                         ' matching how zero is shown.
                         abBytesNeeded = New Byte(0) {}
                     Case 1
-                        abBytesNeeded = Encoding.UTF8.GetBytes(txtDataBox.Text)
+                        ' Latin-1 gives back the byte that the box shows, as Convert.ToChar read it.
+                        abBytesNeeded = Encoding.GetEncoding("iso-8859-1").GetBytes(txtDataBox.Text)
                     Case Else
                         Return False
                 End Select
@@ -1423,7 +1424,8 @@ Public Class frmMain
         For Each dataContainer As ParsedGroup In lGroups
             ' Tab entries have FieldLen 0, so they cover no bytes.
             iArrayBytesCount = dataContainer.FieldLen * dataContainer.FieldLenFirst * aiTypeByteWidths(dataContainer.FieldTypeIndex)
-            For iArrayIndex = dataContainer.FieldIndex To dataContainer.FieldIndex + iArrayBytesCount - 1
+            ' Bytes past the end of the data are not counted.
+            For iArrayIndex = dataContainer.FieldIndex To Math.Min(dataContainer.FieldIndex + iArrayBytesCount, abFileContents.Length) - 1
                 If abFileContents(iArrayIndex) = 0 Then
                     If sdHashAddress.ContainsKey(iArrayIndex) Then
                         sdHashAddress(iArrayIndex) += 1
