@@ -102,10 +102,10 @@ Public Class frmMain
                                   GetTextWidth(tempGraphics, tempTextBox, "WW"),
                                   GetTextWidth(tempGraphics, tempTextBox, Int32.MinValue.ToString(Globalization.CultureInfo.InvariantCulture)),
                                   GetTextWidth(tempGraphics, tempTextBox, UInt32.MaxValue.ToString(Globalization.CultureInfo.InvariantCulture)),
-                                  GetTextWidth(tempGraphics, tempTextBox, Single.MinValue.ToString(Globalization.CultureInfo.InvariantCulture)),
+                                  GetTextWidth(tempGraphics, tempTextBox, Single.MinValue.ToString("R", Globalization.CultureInfo.InvariantCulture)),
                                   GetTextWidth(tempGraphics, tempTextBox, Int64.MinValue.ToString(Globalization.CultureInfo.InvariantCulture)),
                                   GetTextWidth(tempGraphics, tempTextBox, UInt64.MaxValue.ToString(Globalization.CultureInfo.InvariantCulture)),
-                                  GetTextWidth(tempGraphics, tempTextBox, Double.MinValue.ToString(Globalization.CultureInfo.InvariantCulture))}
+                                  GetTextWidth(tempGraphics, tempTextBox, Double.MinValue.ToString("R", Globalization.CultureInfo.InvariantCulture))}
 
         'TextBox height
         iTextBoxHeight = tempTextBox.Height
@@ -839,13 +839,13 @@ Public Class frmMain
                     Case ENUM_Types.SFC_UInt
                         sValue = BitConverter.ToUInt32(abFileContents, iValueIndex).ToString(Globalization.CultureInfo.InvariantCulture)
                     Case ENUM_Types.SFC_Float
-                        sValue = BitConverter.ToSingle(abFileContents, iValueIndex).ToString(Globalization.CultureInfo.InvariantCulture)
+                        sValue = BitConverter.ToSingle(abFileContents, iValueIndex).ToString("R", Globalization.CultureInfo.InvariantCulture)
                     Case ENUM_Types.SFC_SLong
                         sValue = BitConverter.ToInt64(abFileContents, iValueIndex).ToString(Globalization.CultureInfo.InvariantCulture)
                     Case ENUM_Types.SFC_ULong
                         sValue = BitConverter.ToUInt64(abFileContents, iValueIndex).ToString(Globalization.CultureInfo.InvariantCulture)
                     Case ENUM_Types.SFC_Double
-                        sValue = BitConverter.ToDouble(abFileContents, iValueIndex).ToString(Globalization.CultureInfo.InvariantCulture)
+                        sValue = BitConverter.ToDouble(abFileContents, iValueIndex).ToString("R", Globalization.CultureInfo.InvariantCulture)
                 End Select
             Else
                 'Converting the file binary values to the field's base
@@ -899,8 +899,10 @@ Public Class frmMain
         'Save text in storing variable
         Dim sText As String = txtBox.Text
 
-        'Check the uppercase text
-        txtBox.Text = txtBox.Text.ToUpperInvariant()
+        ' Hex letters are checked and kept in uppercase, as they are shown; other text, such as
+        ' NaN or a lowercase character, is checked and stored as typed.
+        If lGroups(iDataFileIndex).FieldBase <> 10 Then sText = sText.ToUpperInvariant()
+        txtBox.Text = sText
 
         If SetDataBoxIntoFile(txtBox, lGroups(iDataFileIndex), True) Then
             If txtBox.Text.Length > 0 Then
@@ -1346,7 +1348,8 @@ Public Class frmMain
         If iTabsCount > 1 Then
             Do
                 iTabsCount -= 1
-                TabControl1.TabPages.RemoveAt(iTabsCount)
+                'Disposing a page removes it and frees its boxes
+                TabControl1.TabPages(iTabsCount).Dispose()
             Loop While iTabsCount <> 1
 
             'Remove tooltips for previous tabs
@@ -1486,8 +1489,8 @@ Public Class frmMain
         Dim sTempDestFolder As String
 
         'Put the copy in a Caches folder beside the definition file
-        If sFileNameLow.Contains("\") Then
-            sTempDestFolder = sFileNameLow.Substring(0, sFileNameLow.LastIndexOf("\", StringComparison.Ordinal) + 1) & "Caches\"
+        If sFileNameLow.Contains(Path.DirectorySeparatorChar) Then
+            sTempDestFolder = sFileNameLow.Substring(0, sFileNameLow.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "Caches" & Path.DirectorySeparatorChar
 
             'Create a directory called Caches if does not exist
             If Not Directory.Exists(sTempDestFolder) Then
@@ -1498,7 +1501,7 @@ Public Class frmMain
         End If
 
         'Combine with the data file's name without extension
-        sTempDestFolder &= sFilePath.Substring(0, sFilePath.LastIndexOf(".", StringComparison.Ordinal) + 1)
+        sTempDestFolder &= Path.GetFileNameWithoutExtension(sFilePath) & "."
 
         'Use the name of the known hash as extension
         If asHashDestinationsComb.Count > 0 Then
@@ -1511,6 +1514,10 @@ Public Class frmMain
         'Fix unspecified extension
         If sTempDestFolder.EndsWith(".", StringComparison.Ordinal) Then sTempDestFolder &= "Unknown"
 
+        ' Remember the location of the copy before making it, so that undo reports a copy that
+        ' failed instead of reloading as if it had restored it.
+        sLowFileCopy = sTempDestFolder
+
         If Not File.Exists(sTempDestFolder) Then
             Try
                 File.Copy(sFilePath, sTempDestFolder)
@@ -1519,15 +1526,12 @@ Public Class frmMain
             End Try
         End If
 
-        'Remember the location of the copied file
-        sLowFileCopy = sTempDestFolder
-
         Return True
     End Function
 
     ''' <summary>
     ''' Replaces the data file with the cached copy. Returns True without copying when no copy was
-    ''' made, and False, forgetting the copy, when the copy has gone.
+    ''' tried, and False, forgetting the copy, when the copy has gone or could not be made.
     ''' </summary>
     Private Function RestoreLowFromCachedLoc() As Boolean
         If sLowFileCopy IsNot Nothing Then
@@ -1612,6 +1616,8 @@ Public Class frmMain
     End Sub
 
     Private Sub bttCheck_Click(sender As Object, e As EventArgs) Handles bttCheck.Click
+        'Nothing to check when the data or definition file failed to load
+        If abFileContents Is Nothing OrElse lGroups Is Nothing Then Return
         WaitMydudesUseCPU()
         ' The report overwrites the loaded contents, so both files are reloaded from disk
         ' afterwards and unsaved edits are lost.

@@ -37,6 +37,32 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub StartWithFolderPathsBacksUpIntoCachesBesideTheDefinition()
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Path.Combine(sFolder, "cfg"))
+        Directory.CreateDirectory(Path.Combine(sFolder, "dat"))
+        Dim abData() As Byte = {1, 2, 3, 4}
+        File.WriteAllBytes(Path.Combine(sFolder, "dat", "my.low"), abData)
+        File.WriteAllText(Path.Combine(sFolder, "cfg", "my.lib"), "0 # BYTE")
+        Dim sCopy As String = Path.Combine(sFolder, "cfg", "Caches", "my.Unknown")
+
+        'The program as the README starts it, from the build output beside the tests
+        Dim sArguments As String = """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SFCEditor.exe") & """ " & Path.Combine("dat", "my.low") & " " & Path.Combine("cfg", "my.lib")
+        Using prcEditor As Process = Process.Start(New ProcessStartInfo("mono", sArguments) With {.WorkingDirectory = sFolder, .UseShellExecute = False})
+            Dim dtGiveUp As DateTime = DateTime.Now.AddSeconds(30)
+            Do Until File.Exists(sCopy) AndAlso New FileInfo(sCopy).Length = abData.Length OrElse prcEditor.HasExited OrElse DateTime.Now > dtGiveUp
+                Threading.Thread.Sleep(100)
+            Loop
+            If Not prcEditor.HasExited Then prcEditor.Kill()
+        End Using
+        Try
+            Assert.Equal(abData, File.ReadAllBytes(sCopy))
+        Finally
+            Directory.Delete(sFolder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub VersionLabelNamesKnownHash()
         'md5sum prints 3b5d3c7d207e37dceeedd301e35e2e58 for 64 zero bytes
         Using session As New EditorSession(New Byte(63) {}, "MD5 v1 3b5d3c7d207e37dceeedd301e35e2e58", "0 # BYTE")
@@ -113,6 +139,12 @@ Public Class JobTests
             Assert.Equal(abData, EditorSession.Data())
             Assert.Equal("3", session.Box("First").Text)
         End Using
+
+        'The copy's name holds a folder that does not exist, so no backup is made at start
+        Using session As New EditorSession(New Byte(63) {}, "MD5 missing/v1 3b5d3c7d207e37dceeedd301e35e2e58", "0 # BYTE")
+            session.Click("bttUndo")
+            Assert.Equal({"SFCEditor: The original file could not be restored!"}, session.Messages)
+        End Using
     End Sub
 
     <Fact>
@@ -127,6 +159,16 @@ Public Class JobTests
             Assert.Contains("Addr: 20(2)", sReport)
             Assert.Equal("9", session.Box("A").Text)
             Assert.Equal("0", session.Box("Past").Text)
+
+            'With no data or no definition loaded there is nothing to check
+            File.WriteAllBytes("data1.low", {})
+            session.Click("bttReload")
+            session.Click("bttCheck")
+            File.WriteAllBytes("data1.low", abData)
+            File.Delete("data1.lib")
+            session.Click("bttReload")
+            session.Click("bttCheck")
+            Assert.Equal(3, session.Messages.Count)
         End Using
     End Sub
 
@@ -139,6 +181,7 @@ Public Class JobTests
             session.Form.Bounds = Screen.PrimaryScreen.WorkingArea
             Application.DoEvents()
             Assert.NotSame(tpBefore, session.Pages()(1))
+            Assert.True(tpBefore.IsDisposed)
             Assert.Equal("42", session.Box("First").Text)
             Assert.Equal(session.Pages()(1).Width - 16, session.Box("First").Parent.Width)
         End Using

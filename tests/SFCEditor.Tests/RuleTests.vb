@@ -7,6 +7,7 @@ Public Class RuleTests
         abData(0) = 1
         abData(1) = 6
         abData(8) = &H80 : abData(9) = &H3F
+        abData(10) = AscW("a"c) : abData(11) = &HA0
         Using session As New EditorSession(abData,
                                            "0 # BYTE! ; Set [0 1 5 to 9]",
                                            "1 # BYTE! ; Reversed [10 to 5]",
@@ -14,7 +15,9 @@ Public Class RuleTests
                                            "3 # BYTE! ; Nested [[0 to 9]]",
                                            "4 # CHAR! ; Open [AB",
                                            "5 # SBYTE! ; Signed [-5 to 5]",
-                                           "6 # FLOAT! ; Ratio [0.5 to 1.5]")
+                                           "6 # FLOAT! ; Ratio [0.5 to 1.5]",
+                                           "A # CHAR! ; Lower [abc]",
+                                           "B # FLAGS ; Mode [A0 B1]")
             Dim txtSet As TextBox = session.Box("Set [0 1 5 to 9]")
             Assert.True(session.Enter(txtSet, "7"))
             Assert.False(session.Enter(txtSet, "3"))
@@ -27,6 +30,14 @@ Public Class RuleTests
             Dim txtLetters As TextBox = session.Box("Letters [ABC]")
             Assert.False(session.Enter(txtLetters, "D"))
             Assert.True(session.Enter(txtLetters, "B"))
+            Assert.True(session.Enter(session.Box("Lower [abc]"), "b"))
+
+            'Hex letters may be typed in lowercase; they are kept and stored as shown
+            Dim txtMode As TextBox = session.Box("Mode [A0 B1]")
+            Assert.True(session.Enter(txtMode, "b1"))
+            Assert.Equal("B1", txtMode.Text)
+            session.Click("bttSave")
+            Assert.Equal(&HB1, EditorSession.Data()(11))
 
             Dim txtSigned As TextBox = session.Box("Signed [-5 to 5]")
             Assert.False(session.Enter(txtSigned, "-6"))
@@ -68,13 +79,20 @@ Public Class RuleTests
     Public Sub EditsStoreTheBytesOfTheirType()
         Dim abData(63) As Byte
         abData(4) = &HE9
-        Using session As New EditorSession(abData, "0 # FLOATh ; Raw", "4 # CHAR ; Accent", "5 # SBYTE ; Signed")
+        abData(10) = &HC0 : abData(11) = &H7F
+        abData(12) = &HDB : abData(13) = &HF : abData(14) = &H49 : abData(15) = &H40
+        Using session As New EditorSession(abData, "0 # FLOATh ; Raw", "4 # CHAR ; Accent", "5 # SBYTE ; Signed", "8 # FLOAT ; Ratio", "C # FLOAT ; Pi")
+            'A float that is not a number can be left as shown
+            Assert.True(session.Enter(session.Box("Ratio"), "NaN"))
+            'Leaving a float box as shown keeps all of its bits
+            Assert.True(session.Enter(session.Box("Pi"), session.Box("Pi").Text))
             'The character box shows byte E9 as the character of that code
             Assert.Equal(ChrW(&HE9).ToString(), session.Box("Accent").Text)
             Assert.True(session.Enter(session.Box("Raw"), "3F800000"))
             Assert.True(session.Enter(session.Box("Signed"), "-1"))
             session.Click("bttSave")
             Assert.Equal(New Byte() {0, 0, &H80, &H3F, &HE9, &HFF}, EditorSession.Data().Take(6))
+            Assert.Equal(abData.Skip(12).Take(4), EditorSession.Data().Skip(12).Take(4))
         End Using
     End Sub
 
