@@ -6,7 +6,7 @@ Public Class frmMain
     'Path of the data file, set at form's Load event
     Private sFilePath As String
     'Path of the definition (.lib) file, set at form's Load event
-    Private sFileNameLow As String
+    Private sFileNameLib As String
 
     'File hash computing variables
     Private md5 As MD5CryptoServiceProvider
@@ -16,10 +16,10 @@ Public Class frmMain
     Private sHash As String
 
     'Known hash codes of the data file (name, hash)
-    Private asHashDestinationsComb As Dictionary(Of String, String)
+    Private dKnownHashes As Dictionary(Of String, String)
 
     'Array with separators used to split the definition file into lines
-    Private asSeparatorsTask() As String
+    Private asSeparatorsLine() As String
     'Array with separators used to split a line into definition, info message and annotation
     Private asSeparatorsArgComment() As String
     'Array with separators used to split the address from the arguments
@@ -58,26 +58,25 @@ Public Class frmMain
     Private Sub InitVariables()
         'Default file names
         sFilePath = "data1.low"
-        sFileNameLow = "data1.lib"
+        sFileNameLib = "data1.lib"
 
         'Get command line arguments
         For Each Argument As String In My.Application.CommandLineArgs
-            ' The last argument with a matching extension wins; the ".LIB" path goes in
-            ' sFileNameLow.
+            ' The last argument with a matching extension wins.
             If Argument.Length > 4 Then
                 Select Case Strings.Right(Argument, 4).ToUpperInvariant()
                     Case ".LOW"
                         sFilePath = Argument
                     Case ".LIB"
-                        sFileNameLow = Argument
+                        sFileNameLib = Argument
                 End Select
             End If
         Next
 
         'Initialize appropriate variables
         md5 = New MD5CryptoServiceProvider
-        asHashDestinationsComb = New Dictionary(Of String, String)
-        asSeparatorsTask = {vbCrLf}
+        dKnownHashes = New Dictionary(Of String, String)
+        asSeparatorsLine = {vbCrLf}
         asSeparatorsArgComment = {";"}
         asSeparatorsArgAddress = {"#"}
         asSeparatorsArgBits = {"x", "X", "*"}
@@ -243,10 +242,10 @@ Public Class frmMain
         'Load the .lib definition file from disk
         Dim fileStreamLib As FileStream = Nothing
 
-        If OpenFile(fileStreamLib, sFileNameLow) >= 0 Then
+        If OpenFile(fileStreamLib, sFileNameLib) >= 0 Then
             'Read whole stream data in a string
             Dim sFileContents As String
-            Dim asTasks() As String
+            Dim asLines() As String
             Using srLib As New StreamReader(fileStreamLib)
                 sFileContents = srLib.ReadToEnd()
             End Using
@@ -254,14 +253,14 @@ Public Class frmMain
             fileStreamLib.Close()
 
             'Flush variables from previous run
-            asHashDestinationsComb.Clear()
+            dKnownHashes.Clear()
             lGroups = New List(Of ParsedGroup)
 
             'Parse sFileContents into appropriate list
-            asTasks = sFileContents.Split(asSeparatorsTask, StringSplitOptions.None)
-            For iLine As Integer = 0 To asTasks.GetUpperBound(0)
+            asLines = sFileContents.Split(asSeparatorsLine, StringSplitOptions.None)
+            For iLine As Integer = 0 To asLines.GetUpperBound(0)
                 'Get line
-                sFileContents = asTasks(iLine).Trim()
+                sFileContents = asLines(iLine).Trim()
 
                 'Skip empty lines
                 If sFileContents.Length <> 0 Then
@@ -305,8 +304,8 @@ Public Class frmMain
                                     ' repeated name is a malformed line.
                                     If sFileContents.Length >= 7 Then
                                         asArgsInGroup = sFileContents.Substring(iSepChr + 1).Split(asSeparatorsWord, StringSplitOptions.RemoveEmptyEntries)
-                                        If asArgsInGroup.Length = 2 AndAlso Not asHashDestinationsComb.ContainsKey(asArgsInGroup(0)) Then
-                                            asHashDestinationsComb.Add(asArgsInGroup(0), asArgsInGroup(1).ToUpperInvariant())
+                                        If asArgsInGroup.Length = 2 AndAlso Not dKnownHashes.ContainsKey(asArgsInGroup(0)) Then
+                                            dKnownHashes.Add(asArgsInGroup(0), asArgsInGroup(1).ToUpperInvariant())
                                             Continue For
                                         End If
                                     End If
@@ -640,11 +639,11 @@ Public Class frmMain
             sHash = ByteArrayToHexString(md5.ComputeHash(abFileContents))
 
             'Check if the hash is a known one ... if so, paint it green
-            If asHashDestinationsComb.Count > 0 Then
-                For Each kvpHashDestination As KeyValuePair(Of String, String) In asHashDestinationsComb
-                    If kvpHashDestination.Value = sHash Then
+            If dKnownHashes.Count > 0 Then
+                For Each kvpKnownHash As KeyValuePair(Of String, String) In dKnownHashes
+                    If kvpKnownHash.Value = sHash Then
                         lblMd5.ForeColor = Color.Green
-                        lblMd5.Text = kvpHashDestination.Key & " - MD5: " & sHash
+                        lblMd5.Text = kvpKnownHash.Key & " - MD5: " & sHash
                         Return
                     End If
                 Next
@@ -1334,7 +1333,7 @@ Public Class frmMain
     Private Sub ResetForm()
         'Empty stored parsed data
         sHash = Nothing
-        asHashDestinationsComb.Clear()
+        dKnownHashes.Clear()
         abFileContents = Nothing
         lGroups = Nothing
         ClearTabsFromPreviousDisplay()
@@ -1489,8 +1488,8 @@ Public Class frmMain
         Dim sTempDestFolder As String
 
         'Put the copy in a Caches folder beside the definition file
-        If sFileNameLow.Contains(Path.DirectorySeparatorChar) Then
-            sTempDestFolder = sFileNameLow.Substring(0, sFileNameLow.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "Caches" & Path.DirectorySeparatorChar
+        If sFileNameLib.Contains(Path.DirectorySeparatorChar) Then
+            sTempDestFolder = sFileNameLib.Substring(0, sFileNameLib.LastIndexOf(Path.DirectorySeparatorChar) + 1) & "Caches" & Path.DirectorySeparatorChar
 
             'Create a directory called Caches if does not exist
             If Not Directory.Exists(sTempDestFolder) Then
@@ -1504,10 +1503,10 @@ Public Class frmMain
         sTempDestFolder &= Path.GetFileNameWithoutExtension(sFilePath) & "."
 
         'Use the name of the known hash as extension
-        If asHashDestinationsComb.Count > 0 Then
-            For Each kvpHashDestination As KeyValuePair(Of String, String) In asHashDestinationsComb
-                If kvpHashDestination.Value = sHash Then
-                    sTempDestFolder &= kvpHashDestination.Key
+        If dKnownHashes.Count > 0 Then
+            For Each kvpKnownHash As KeyValuePair(Of String, String) In dKnownHashes
+                If kvpKnownHash.Value = sHash Then
+                    sTempDestFolder &= kvpKnownHash.Key
                 End If
             Next
         End If
@@ -1611,7 +1610,7 @@ Public Class frmMain
         Dim bReloaded As Boolean = ReloadLibContents()
         Give_Processor_Back()
         If bReloaded Then
-            MsgBox("Files reloaded successfully:" & vbCrLf & sFilePath & vbCrLf & sFileNameLow, MsgBoxStyle.Information)
+            MsgBox("Files reloaded successfully:" & vbCrLf & sFilePath & vbCrLf & sFileNameLib, MsgBoxStyle.Information)
         End If
     End Sub
 
@@ -1625,7 +1624,7 @@ Public Class frmMain
         ResetForm()
         ReloadLibContents()
         Give_Processor_Back()
-        MsgBox(sReport & vbCrLf & sFileNameLow, MsgBoxStyle.Exclamation)
+        MsgBox(sReport & vbCrLf & sFileNameLib, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub frmMain_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
