@@ -138,7 +138,7 @@ Public Class frmMain
         If LoadLowFile() AndAlso ParseLibFileDataIntoListsSuccessfully() Then
             'File's sections to tabs allocation and main data displaying
             DisplayGroups()
-            DoWhatIsNecessaryToDisplayMainData()
+            DisplayFileHash()
 
             'Return success
             Return True
@@ -633,7 +633,7 @@ Public Class frmMain
     ''' Green when the hash matches an MD5 line, whose name is shown; red when MD5 lines exist but
     ''' none match; black when the definition lists none.
     ''' </summary>
-    Private Sub DoWhatIsNecessaryToDisplayMainData()
+    Private Sub DisplayFileHash()
         If abFileContents IsNot Nothing Then
             'File hash code
             sHash = ByteArrayToHexString(md5.ComputeHash(abFileContents))
@@ -867,7 +867,7 @@ Public Class frmMain
                 sValue = sValue.ToUpperInvariant()
             End If
 
-            If Not fieldGrp.FieldIsEnabled OrElse IsNeededToSetText(sValue, fieldGrp) Then
+            If Not fieldGrp.FieldIsEnabled OrElse IsWithinLimits(sValue, fieldGrp) Then
                 fieldTextBox.Text = sValue
                 Return True
             End If
@@ -1081,7 +1081,7 @@ Public Class frmMain
 
         'Check against the limits if required
         If lstGroup.FieldIsEnabled Then
-            If Not IsNeededToSetText(txtDataBox.Text, lstGroup) Then
+            If Not IsWithinLimits(txtDataBox.Text, lstGroup) Then
                 Return False
             End If
         End If
@@ -1107,7 +1107,7 @@ Public Class frmMain
     ''' False when the message holds no limits at all, so a limited field needs at least one
     ''' bracketed value.
     ''' </summary>
-    Private Function IsNeededToSetText(ByRef sText As String, ByRef lstGroup As ParsedGroup) As Boolean
+    Private Function IsWithinLimits(ByRef sText As String, ByRef lstGroup As ParsedGroup) As Boolean
         Dim iSepChr As Integer
         Dim iQuotesOpen As Integer
         Dim sSelectedString As String = String.Empty
@@ -1468,12 +1468,12 @@ Public Class frmMain
         Return jsHashBuilder.ToString()
     End Function
 
-    Private Sub WaitMydudesUseCPU()
+    Private Sub ShowWaitCursor()
         'Show wait cursor until process is complete
         Cursor = Cursors.WaitCursor
     End Sub
 
-    Private Sub Give_Processor_Back()
+    Private Sub ShowDefaultCursor()
         Cursor = Cursors.Default
     End Sub
 
@@ -1579,17 +1579,17 @@ Public Class frmMain
         ' abFileContents, which already holds validated edits, so no edit is lost. Minimized
         ' windows are skipped.
         If bFormLoaded AndAlso lGroups IsNot Nothing AndAlso WindowState <> FormWindowState.Minimized Then
-            WaitMydudesUseCPU()
+            ShowWaitCursor()
             ClearTabsFromPreviousDisplay()
             DisplayGroups()
-            Give_Processor_Back()
+            ShowDefaultCursor()
         End If
     End Sub
 
     Private Sub bttSave_Click(sender As Object, e As EventArgs) Handles bttSave.Click
         Dim bSaved As Boolean = SaveLibFileContents()
         ' The hash label is refreshed from memory after every save attempt.
-        DoWhatIsNecessaryToDisplayMainData()
+        DisplayFileHash()
         If bSaved Then
             MsgBox("File saved successfully: " & sFilePath, MsgBoxStyle.Information)
         End If
@@ -1605,10 +1605,10 @@ Public Class frmMain
     End Sub
 
     Private Sub bttReload_Click(sender As Object, e As EventArgs) Handles bttReload.Click
-        WaitMydudesUseCPU()
+        ShowWaitCursor()
         ResetForm()
         Dim bReloaded As Boolean = ReloadLibContents()
-        Give_Processor_Back()
+        ShowDefaultCursor()
         If bReloaded Then
             MsgBox("Files reloaded successfully:" & vbCrLf & sFilePath & vbCrLf & sFileNameLib, MsgBoxStyle.Information)
         End If
@@ -1617,13 +1617,13 @@ Public Class frmMain
     Private Sub bttCheck_Click(sender As Object, e As EventArgs) Handles bttCheck.Click
         'Nothing to check when the data or definition file failed to load
         If abFileContents Is Nothing OrElse lGroups Is Nothing Then Return
-        WaitMydudesUseCPU()
+        ShowWaitCursor()
         ' The report overwrites the loaded contents, so both files are reloaded from disk
         ' afterwards and unsaved edits are lost.
         Dim sReport As String = GetOverlappingBytesReport()
         ResetForm()
         ReloadLibContents()
-        Give_Processor_Back()
+        ShowDefaultCursor()
         MsgBox(sReport & vbCrLf & sFileNameLib, MsgBoxStyle.Exclamation)
     End Sub
 
