@@ -383,7 +383,7 @@ Public Class frmMain
                                     sFileContents = GetStringBySeparatorsBackward(asArgBits(iLastIndex), iSepChr, "!", " ", False)
                                     ' "!" turns on checking against the limits in the info
                                     ' message.
-                                    ParsedGrp.FieldIsEnabled = sFileContents.Length > 0
+                                    ParsedGrp.FieldIsLimited = sFileContents.Length > 0
 
                                     'Parse storage base
                                     sFileContents = GetStringBySeparatorsBackward(asArgBits(iLastIndex), iSepChr, "bodh", " ", False)
@@ -420,7 +420,7 @@ Public Class frmMain
                                         ' values.
                                         Case "FLAGS"
                                             With ParsedGrp
-                                                .FieldIsEnabled = True
+                                                .FieldIsLimited = True
                                                 If .FieldBase = 0 Then .FieldBase = 16
                                                 .FieldTypeIndex = ENUM_Types.SFC_Byte
                                             End With
@@ -463,21 +463,21 @@ Public Class frmMain
                                         ' count; without them the field is a single element.
                                         If iSepChr >= 0 Then
                                             sFileContents = GetStringBySeparatorsBackward(asArgBits(0), iSepChr, "0123456789", " ", True)
-                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldLen) OrElse ParsedGrp.FieldLen <= 0 Then
+                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldColumns) OrElse ParsedGrp.FieldColumns <= 0 Then
                                                 LibParsingErrorMsg(iLine)
                                                 Return False
                                             End If
-                                            ParsedGrp.FieldLenFirst = 1
+                                            ParsedGrp.FieldRows = 1
                                         Else
-                                            ParsedGrp.FieldLen = 1
-                                            ParsedGrp.FieldLenFirst = 1
+                                            ParsedGrp.FieldColumns = 1
+                                            ParsedGrp.FieldRows = 1
                                         End If
                                     Else
                                         ' With a rows part the column count is required, so
                                         ' "3xUSHORT" fails.
                                         If iSepChr >= 0 Then
                                             sFileContents = GetStringBySeparatorsBackward(asArgBits(1), iSepChr, "0123456789", " ", True)
-                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldLen) OrElse ParsedGrp.FieldLen <= 0 Then
+                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldColumns) OrElse ParsedGrp.FieldColumns <= 0 Then
                                                 LibParsingErrorMsg(iLine)
                                                 Return False
                                             End If
@@ -487,7 +487,7 @@ Public Class frmMain
                                             sFileContents = GetStringBySeparators(asArgBits(0), iSepChr, "0123456789", " ", True)
                                             ' Example "3x4 USHORT": 3 rows from the first part, 4
                                             ' columns from the second, 12 elements.
-                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldLenFirst) OrElse ParsedGrp.FieldLenFirst <= 0 Then
+                                            If sFileContents Is Nothing OrElse Not Int32.TryParse(sFileContents, ParsedGrp.FieldRows) OrElse ParsedGrp.FieldRows <= 0 Then
                                                 LibParsingErrorMsg(iLine)
                                                 Return False
                                             End If
@@ -516,7 +516,7 @@ Public Class frmMain
                                         End If
                                     Else
                                         'Limits need an info message
-                                        If ParsedGrp.FieldIsEnabled Then
+                                        If ParsedGrp.FieldIsLimited Then
                                             LibParsingErrorMsg(iLine)
                                             Return False
                                         End If
@@ -717,13 +717,13 @@ Public Class frmMain
                 End If
 
                 'Loop through the rows
-                For iRow As Integer = 0 To fieldGrp.FieldLenFirst - 1
+                For iRow As Integer = 0 To fieldGrp.FieldRows - 1
                     'Loop through the columns
-                    For iColumn As Integer = 0 To fieldGrp.FieldLen - 1
+                    For iColumn As Integer = 0 To fieldGrp.FieldColumns - 1
                         Dim fieldTextBox As New TextBox
                         With fieldTextBox
                             'Assign field index
-                            .Tag = iColumn + iRow * fieldGrp.FieldLen
+                            .Tag = iColumn + iRow * fieldGrp.FieldColumns
 
                             'Adjust field's position and size
                             .SetBounds(iColumn * iBoxWidth + 8, (iRow + 1) * iTextBoxHeight, iBoxWidth, iTextBoxHeight)
@@ -754,7 +754,7 @@ Public Class frmMain
 
                 ' Boxes start one box height down, leaving the top row for the group caption; the
                 ' extra 8 pixels are a bottom margin.
-                FieldGroup.Size = New Size(MainPage.Width - 16, (fieldGrp.FieldLenFirst + 1) * iTextBoxHeight + 8)
+                FieldGroup.Size = New Size(MainPage.Width - 16, (fieldGrp.FieldRows + 1) * iTextBoxHeight + 8)
 
                 'Add a new page if the actual one is full
                 If iRegionTop + 16 + FieldGroup.Height >= MainPage.Height Then
@@ -867,7 +867,7 @@ Public Class frmMain
                 sValue = sValue.ToUpperInvariant()
             End If
 
-            If Not fieldGrp.FieldIsEnabled OrElse IsWithinLimits(sValue, fieldGrp) Then
+            If Not fieldGrp.FieldIsLimited OrElse IsWithinLimits(sValue, fieldGrp) Then
                 fieldTextBox.Text = sValue
                 Return True
             End If
@@ -1080,7 +1080,7 @@ Public Class frmMain
         End Select
 
         'Check against the limits if required
-        If lstGroup.FieldIsEnabled Then
+        If lstGroup.FieldIsLimited Then
             If Not IsWithinLimits(txtDataBox.Text, lstGroup) Then
                 Return False
             End If
@@ -1424,8 +1424,8 @@ Public Class frmMain
 
         'Mark the bytes covered by each field
         For Each dataContainer As ParsedGroup In lGroups
-            ' Tab entries have FieldLen 0, so they cover no bytes.
-            iArrayBytesCount = dataContainer.FieldLen * dataContainer.FieldLenFirst * aiTypeByteWidths(dataContainer.FieldTypeIndex)
+            ' Tab entries have FieldColumns 0, so they cover no bytes.
+            iArrayBytesCount = dataContainer.FieldColumns * dataContainer.FieldRows * aiTypeByteWidths(dataContainer.FieldTypeIndex)
             ' Bytes past the end of the data are not counted.
             For iArrayIndex = dataContainer.FieldIndex To Math.Min(dataContainer.FieldIndex + iArrayBytesCount, abFileContents.Length) - 1
                 If abFileContents(iArrayIndex) = 0 Then
@@ -1643,15 +1643,15 @@ Public Class frmMain
         ''' <summary>
         ''' Columns per row.
         ''' </summary>
-        Public FieldLen As Integer
+        Public FieldColumns As Integer
         ''' <summary>
         ''' Rows.
         ''' </summary>
-        Public FieldLenFirst As Integer
+        Public FieldRows As Integer
         ''' <summary>
         ''' True when values are checked against the bracketed limits in InfoMessage.
         ''' </summary>
-        Public FieldIsEnabled As Boolean
+        Public FieldIsLimited As Boolean
         ''' <summary>
         ''' 2, 8, 10 or 16.
         ''' </summary>
