@@ -218,16 +218,15 @@ Public Class frmMain
         End If
     End Function
 
-    Private Function ByteArrayToHexString(ByVal p_Bytes As Byte()) As String
-        Dim xStr As String = String.Empty
+    Private Function ByteArrayToHexString(ByVal abBytes As Byte()) As String
+        Dim sHex As String = String.Empty
 
         ' Hashes from MD5 lines are compared with this text.
-        Dim iFrom As Integer = p_Bytes.GetLowerBound(0)
-        For i As Integer = iFrom To p_Bytes.GetUpperBound(0)
-            xStr &= p_Bytes(i).ToString("X2")
+        For i As Integer = abBytes.GetLowerBound(0) To abBytes.GetUpperBound(0)
+            sHex &= abBytes(i).ToString("X2")
         Next
 
-        Return xStr.ToUpperInvariant()
+        Return sHex.ToUpperInvariant()
     End Function
 
     ''' <summary>
@@ -562,12 +561,12 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Reads forward from iSeparatorChar, collecting characters from strFirstSeparator and skipping
-    ''' those in strSecondSeparator. On any other character it returns Nothing when isStopEarly is
+    ''' Reads forward from iSeparatorChar, collecting characters from strValidChars and skipping
+    ''' those in strSkippedChars. On any other character it returns Nothing when isStopEarly is
     ''' set, else it stops with the index left on that character. iSeparatorChar is ByRef so the
     ''' caller carries on from there. strArg must be longer than iSeparatorChar.
     ''' </summary>
-    Private Function GetStringBySeparators(ByRef strArg As String, ByRef iSeparatorChar As Integer, ByRef strFirstSeparator As String, ByRef strSecondSeparator As String, ByVal isStopEarly As Boolean) As String
+    Private Function GetStringBySeparators(ByRef strArg As String, ByRef iSeparatorChar As Integer, ByRef strValidChars As String, ByRef strSkippedChars As String, ByVal isStopEarly As Boolean) As String
         'Declare essential variables
         Dim sValue As String = String.Empty
         Dim sChar As String
@@ -578,9 +577,9 @@ Public Class frmMain
             sChar = strArg.Substring(iSeparatorChar, 1)
 
             'Add valid character to token
-            If strFirstSeparator.Contains(sChar) Then
+            If strValidChars.Contains(sChar) Then
                 sValue &= sChar
-            ElseIf Not strSecondSeparator.Contains(sChar) Then
+            ElseIf Not strSkippedChars.Contains(sChar) Then
                 If isStopEarly Then
                     Return Nothing
                 Else
@@ -600,7 +599,7 @@ Public Class frmMain
     ''' Same as GetStringBySeparators but moving backward, building the token in reading order. The
     ''' index ends at -1 when it reached the start; called there, it returns an empty token.
     ''' </summary>
-    Private Function GetStringBySeparatorsBackward(ByRef strArg As String, ByRef iSeparatorChar As Integer, ByRef strFirstSeparator As String, ByRef strSecondSeparator As String, ByVal isStopEarly As Boolean) As String
+    Private Function GetStringBySeparatorsBackward(ByRef strArg As String, ByRef iSeparatorChar As Integer, ByRef strValidChars As String, ByRef strSkippedChars As String, ByVal isStopEarly As Boolean) As String
         'Declare essential variables
         Dim sValue As String = String.Empty
         Dim sChar As String
@@ -611,9 +610,9 @@ Public Class frmMain
             sChar = strArg.Substring(iSeparatorChar, 1)
 
             'Add valid character to token
-            If strFirstSeparator.Contains(sChar) Then
+            If strValidChars.Contains(sChar) Then
                 sValue = sChar & sValue
-            ElseIf Not strSecondSeparator.Contains(sChar) Then
+            ElseIf Not strSkippedChars.Contains(sChar) Then
                 If isStopEarly Then
                     Return Nothing
                 Else
@@ -893,17 +892,17 @@ Public Class frmMain
         Dim txtBox As TextBox = CType(sender, TextBox)
 
         'The GroupBox's Tag is the index of the parsed group
-        Dim iDataFileIndex As Integer = DirectCast(CType(txtBox.Parent, GroupBox).Tag, Integer)
+        Dim iGroupIndex As Integer = DirectCast(txtBox.Parent.Tag, Integer)
 
         'Save text in storing variable
         Dim sText As String = txtBox.Text
 
         ' Hex letters are checked and kept in uppercase, as they are shown; other text, such as
         ' NaN or a lowercase character, is checked and stored as typed.
-        If lGroups(iDataFileIndex).FieldBase <> 10 Then sText = sText.ToUpperInvariant()
+        If lGroups(iGroupIndex).FieldBase <> 10 Then sText = sText.ToUpperInvariant()
         txtBox.Text = sText
 
-        If SetDataBoxIntoFile(txtBox, lGroups(iDataFileIndex), True) Then
+        If SetDataBoxIntoFile(txtBox, lGroups(iGroupIndex), True) Then
             If txtBox.Text.Length > 0 Then
                 txtBox.BackColor = SystemColors.Window
             Else
@@ -924,17 +923,17 @@ Public Class frmMain
         Dim txtBox As TextBox = CType(sender, TextBox)
 
         'The GroupBox's Tag is the index of the parsed group
-        Dim iDataFileIndex As Integer = DirectCast(CType(txtBox.Parent, GroupBox).Tag, Integer)
+        Dim iGroupIndex As Integer = DirectCast(txtBox.Parent.Tag, Integer)
 
-        SetDataBoxIntoFile(txtBox, lGroups(iDataFileIndex), False)
+        SetDataBoxIntoFile(txtBox, lGroups(iGroupIndex), False)
     End Sub
 
     ''' <summary>
-    ''' Converts the box text into the bytes of the field's type. When bIsNothingToDo is True the
+    ''' Converts the box text into the bytes of the field's type. When bCheckOnly is True the
     ''' text is only checked; otherwise its bytes replace the element in abFileContents. Returns
     ''' False on text that does not parse, does not fit the type or breaks the limits.
     ''' </summary>
-    Private Function SetDataBoxIntoFile(ByRef txtDataBox As TextBox, ByRef lstGroup As ParsedGroup, ByVal bIsNothingToDo As Boolean) As Boolean
+    Private Function SetDataBoxIntoFile(ByRef txtDataBox As TextBox, ByRef lstGroup As ParsedGroup, ByVal bCheckOnly As Boolean) As Boolean
         'Determine the type which the data box actually stores
         Dim dataType As ENUM_Types
         Dim abBytesNeeded() As Byte
@@ -1087,7 +1086,7 @@ Public Class frmMain
         End If
 
         'Store the bytes in the data array
-        If Not bIsNothingToDo Then
+        If Not bCheckOnly Then
             Dim iDisplayedIndex As Integer = DirectCast(txtDataBox.Tag, Integer)
             Dim typeWidth As Integer = aiTypeByteWidths(lstGroup.FieldTypeIndex)
             iDisplayedIndex = lstGroup.FieldIndex + iDisplayedIndex * typeWidth
@@ -1109,7 +1108,7 @@ Public Class frmMain
     ''' </summary>
     Private Function IsWithinLimits(ByRef sText As String, ByRef lstGroup As ParsedGroup) As Boolean
         Dim iSepChr As Integer
-        Dim iQuotesOpen As Integer
+        Dim iBracketsOpen As Integer
         Dim sSelectedString As String = String.Empty
         Dim sChar As String
         Dim iChr As Integer
@@ -1193,18 +1192,18 @@ Public Class frmMain
 
                     Select Case iSepChr
                         Case 0
-                            iQuotesOpen += 1
+                            iBracketsOpen += 1
                             iType = iSepChr
                         Case 1
-                            iQuotesOpen -= 1
+                            iBracketsOpen -= 1
                             iType = iSepChr
                         Case 2
-                            If iQuotesOpen = 1 Then
+                            If iBracketsOpen = 1 Then
                                 sSelectedString &= sChar
                                 iType = iSepChr
                             End If
                         Case 3
-                            If iQuotesOpen = 1 Then
+                            If iBracketsOpen = 1 Then
                                 sSelectedString &= sChar
                                 iType = iSepChr
                             End If
