@@ -675,9 +675,8 @@ Public Class frmMain
         For groupIndex As Integer = 0 To lGroups.Count - 1
             Dim fieldGrp As ParsedGroup = lGroups(groupIndex)
 
-            Dim iFieldIndex As Integer = fieldGrp.FieldIndex
             'Create new page because of the new tab definition
-            If iFieldIndex = -1 Then
+            If fieldGrp.FieldIndex = -1 Then
                 ' A TAB line that repeats the current tab name keeps adding to the same page
                 ' series.
                 If sTabName <> fieldGrp.InfoMessage Then
@@ -859,7 +858,6 @@ Public Class frmMain
                         ' 10 it writes a negative Int64 as its two's-complement bits, which gives
                         ' the same digits as the unsigned value.
                         sValue = Convert.ToString(BitConverter.ToInt64(abFileContents, iValueIndex), fieldGrp.FieldBase)
-                    Case 3
                 End Select
 
                 'Hexadecimal letters in uppercase
@@ -952,7 +950,6 @@ Public Class frmMain
                     dataType = ENUM_Types.SFC_UInt
                 Case 8
                     dataType = ENUM_Types.SFC_ULong
-                Case 3
             End Select
         End If
 
@@ -1419,7 +1416,7 @@ Public Class frmMain
         Next
 
         'Addresses covered by more than one field
-        Dim sdHashAddress As New SortedDictionary(Of Integer, Integer)
+        Dim sdOverlaps As New SortedDictionary(Of Integer, Integer)
 
         'Mark the bytes covered by each field
         For Each dataContainer As ParsedGroup In lGroups
@@ -1428,10 +1425,10 @@ Public Class frmMain
             ' Bytes past the end of the data are not counted.
             For iArrayIndex = dataContainer.FieldIndex To Math.Min(dataContainer.FieldIndex + iArrayBytesCount, abFileContents.Length) - 1
                 If abFileContents(iArrayIndex) = 0 Then
-                    If sdHashAddress.ContainsKey(iArrayIndex) Then
-                        sdHashAddress(iArrayIndex) += 1
+                    If sdOverlaps.ContainsKey(iArrayIndex) Then
+                        sdOverlaps(iArrayIndex) += 1
                     Else
-                        sdHashAddress.Add(iArrayIndex, 1)
+                        sdOverlaps.Add(iArrayIndex, 1)
                     End If
                 Else
                     abFileContents(iArrayIndex) = 0
@@ -1440,31 +1437,31 @@ Public Class frmMain
         Next
 
         'Initialize builder to append text
-        Dim jsHashBuilder As New StringBuilder
+        Dim sbReport As New StringBuilder
 
-        jsHashBuilder.AppendLine("Bytes covered by more than one field: " & sdHashAddress.Count & ".")
+        sbReport.AppendLine("Bytes covered by more than one field: " & sdOverlaps.Count & ".")
 
         'List the addresses
-        If sdHashAddress.Count > 0 Then
-            jsHashBuilder.AppendLine()
+        If sdOverlaps.Count > 0 Then
+            sbReport.AppendLine()
             iArrayBytesCount = 0
-            For Each kvpHashAddress As KeyValuePair(Of Integer, Integer) In sdHashAddress
-                jsHashBuilder.Append("Addr: ")
-                jsHashBuilder.Append(Hex(kvpHashAddress.Key))
-                jsHashBuilder.Append("("c)
-                jsHashBuilder.Append(kvpHashAddress.Value)
-                jsHashBuilder.Append(")"c)
+            For Each kvpOverlap As KeyValuePair(Of Integer, Integer) In sdOverlaps
+                sbReport.Append("Addr: ")
+                sbReport.Append(Hex(kvpOverlap.Key))
+                sbReport.Append("("c)
+                sbReport.Append(kvpOverlap.Value)
+                sbReport.Append(")"c)
 
                 'Add new line after 5 entries
                 iArrayBytesCount += 1
                 If iArrayBytesCount = 5 Then
-                    jsHashBuilder.AppendLine()
+                    sbReport.AppendLine()
                     iArrayBytesCount = 0
                 End If
             Next
         End If
 
-        Return jsHashBuilder.ToString()
+        Return sbReport.ToString()
     End Function
 
     Private Sub ShowWaitCursor()
