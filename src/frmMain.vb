@@ -510,7 +510,7 @@ Public Class frmMain
                                                 For iSepChr = 1 To asSplit.GetUpperBound(0)
                                                     sFileContents = sFileContents & vbCrLf & asSplit(iSepChr).Trim()
                                                 Next
-                                                ParsedGrp.TooltipContainer = sFileContents
+                                                ParsedGrp.TooltipText = sFileContents
                                             End If
                                         End If
                                     Else
@@ -666,7 +666,7 @@ Public Class frmMain
         Dim iPage As Integer = 0
 
         'Start with the first TabPage
-        Dim MainPage As TabPage = TabControl1.TabPages(0)
+        Dim CurrentPage As TabPage = TabControl1.TabPages(0)
         ' Starting far below any page bottom forces a new page for fields that come before the
         ' first TAB line. Halving Integer.MaxValue keeps the sum with the group height from
         ' overflowing. Such a page is named by its number alone, since the tab name is still
@@ -684,11 +684,11 @@ Public Class frmMain
                     iPage = 1
 
                     'Initialize new TabPage
-                    MainPage = New TabPage(sTabName & iPage)
+                    CurrentPage = New TabPage(sTabName & iPage)
                     iRegionTop = 0
 
                     'Add the page to TabControl
-                    TabControl1.TabPages.Add(MainPage)
+                    TabControl1.TabPages.Add(CurrentPage)
                 End If
             Else
                 'Create a new group to box the parsed fields
@@ -752,29 +752,29 @@ Public Class frmMain
 
                 ' Boxes start one box height down, leaving the top row for the group caption; the
                 ' extra 8 pixels are a bottom margin.
-                FieldGroup.Size = New Size(MainPage.Width - 16, (fieldGrp.FieldRows + 1) * iTextBoxHeight + 8)
+                FieldGroup.Size = New Size(CurrentPage.Width - 16, (fieldGrp.FieldRows + 1) * iTextBoxHeight + 8)
 
                 'Add a new page if the actual one is full
-                If iRegionTop + 16 + FieldGroup.Height >= MainPage.Height Then
+                If iRegionTop + 16 + FieldGroup.Height >= CurrentPage.Height Then
                     iPage += 1
 
                     'Create a new TabPage with an incremented name
-                    MainPage = New TabPage(sTabName & iPage)
+                    CurrentPage = New TabPage(sTabName & iPage)
                     iRegionTop = 0
 
                     'Add the page to TabControl
-                    TabControl1.TabPages.Add(MainPage)
+                    TabControl1.TabPages.Add(CurrentPage)
                 End If
 
                 'Add top distance from the last added control
                 iRegionTop += 8
 
                 FieldGroup.Location = New Point(8, iRegionTop)
-                MainPage.Controls.Add(FieldGroup)
+                CurrentPage.Controls.Add(FieldGroup)
 
-                If fieldGrp.TooltipContainer IsNot Nothing Then
+                If fieldGrp.TooltipText IsNot Nothing Then
                     'Add annotations as tooltips
-                    ToolTip1.SetToolTip(FieldGroup, fieldGrp.TooltipContainer)
+                    ToolTip1.SetToolTip(FieldGroup, fieldGrp.TooltipText)
                 End If
 
                 iRegionTop += FieldGroup.Height
@@ -878,7 +878,7 @@ Public Class frmMain
     Private Function GetByteToSByte(ByVal b As Byte) As SByte
         Dim iValue As Integer = b
 
-        If iValue <= 127 Then
+        If iValue <= SByte.MaxValue Then
             Return CSByte(iValue)
         Else
             Return CSByte(iValue - 256)
@@ -1657,7 +1657,7 @@ Public Class frmMain
         ''' </summary>
         Public FieldTypeIndex As ENUM_Types
         Public InfoMessage As String
-        Public TooltipContainer As String
+        Public TooltipText As String
     End Class
 
 End Class
