@@ -911,9 +911,6 @@ Public Class frmMain
             'Cancel input
             e.Cancel = True
         End If
-
-        'Put stored text back to the input
-        txtBox.Text = sText
     End Sub
 
     'Store the TextBox input
